@@ -2,7 +2,7 @@ Public Class CheckHasp
     Dim setfile As String
     Dim batchCode As String
 
-    Dim hasp As SentinelLDK
+    Dim hasp As New SentinelLDK
     Const dateLength As Integer = 8
 
     'enomer for valid bkode for FENSABEX

@@ -95,7 +95,7 @@ Public Class SentinelHASP
 
         '10進に変換
         arrData_10 = Array.ConvertAll(arrData_16, New Converter(Of String, Integer)(AddressOf _
-                                     CheckHasp.SentinelHASP.GetData))
+                                     GetData))
 
         Return arrData_10
 
