@@ -220,7 +220,7 @@ Public Class SentinelHASP
         ''' The codes are stored as strings, so lookups compare against the status converted to
         ''' text. For example, status 7 matches the row "7".
         ''' </summary>
-        Private Shared vendorCodes(,) As String = { _
+        Private Shared messages(,) As String = { _
             {0, "Request successfully completed"}, _
             {1, "Request exceeds HASP protection key memory range"}, _
             {3, "System out of memory"}, _
@@ -297,9 +297,9 @@ Public Class SentinelHASP
 
             Dim hMsg As String = Nothing
             Dim i As Integer
-            For i = 0 To vendorCodes.GetLength(0) - 1
-                If vendorCodes(i, 0) = status.ToString Then
-                    hMsg = vendorCodes(i, 1)
+            For i = 0 To messages.GetLength(0) - 1
+                If messages(i, 0) = status.ToString Then
+                    hMsg = messages(i, 1)
                     Exit For
                 End If
             Next
