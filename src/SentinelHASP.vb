@@ -149,9 +149,7 @@ Public Class SentinelHASP
         status = haspObj.GetSessionInfo(format, info)
         ' On any status other than StatusOk this returns Nothing. The failing status stays in the
         ' status field.
-        If HaspStatus.StatusOk <> status Then
-        Else
-
+        If HaspStatus.StatusOk = status Then
             Return info
         End If
 

@@ -163,12 +163,10 @@ Public Class SentinelLDK
         file = haspKey.GetFile(HaspFileId.[ReadOnly])
         ' If this call's session is not logged in, rtn carries the status left by the previous
         ' call on this object.
-        If Not file.IsLoggedIn() Then
-        Else
+        If file.IsLoggedIn() Then
             file.FilePos = offset
             status = file.Read(buffer, 0, buffer.Length)
-            If status <> HaspStatus.StatusOk Then
-            Else
+            If status = HaspStatus.StatusOk Then
                 ' Turns each byte into a two-character hex pair, e.g. {&H31, &H35} becomes
                 ' "31-35", then splits on the dashes.
                 Dim joined As String = BitConverter.ToString(buffer, 0)
