@@ -78,9 +78,8 @@ Public Class CheckHasp
 
         'proba odczytu daty
         Dim rez As Aladdin.HASP.HaspStatus
-        Dim iVar As Integer = 0
         Dim DateArr() As Integer
-        DateArr = hasp.HaspFileRead(iVar, size, rez)
+        DateArr = hasp.HaspFileRead(0, size, rez)
         'sprawdzneie rezulatu odczytu
         msg = (SentinelLDK.HaspMessage.GetHaspMessage(rez) + Space(1) + "(" + CStr(rez.GetHashCode()) + ")")
         Select Case rez
@@ -137,7 +136,7 @@ Public Class CheckHasp
     End Function
 
     Private Function ReadConfig() As FlgFENSABEX
-        Dim settingsMy As New Settings
+        Dim settingsMy As Settings
         Dim ser As New System.Xml.Serialization.XmlSerializer(GetType(Settings))
         Dim fs As New System.IO.FileStream(setfile, IO.FileMode.Open, IO.FileAccess.Read)
         settingsMy = DirectCast(ser.Deserialize(fs), Settings)

@@ -170,8 +170,7 @@ Public Class SentinelLDK
                 ' Turns each byte into a two-character hex pair, e.g. {&H31, &H35} becomes
                 ' "31-35", then splits on the dashes.
                 Dim joined As String = BitConverter.ToString(buffer, 0)
-                Dim ch As Char() = {"-"c}
-                ary = joined.Split(ch)
+                ary = joined.Split("-"c)
 
                 ints = Array.ConvertAll(Of String, Integer)(ary, AddressOf GetData)
                 Return ints
