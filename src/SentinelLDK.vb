@@ -33,9 +33,9 @@ Public Class SentinelLDK
         ''' </summary>
         Friend Shared Function GetVendorCode(ByVal bCode As String) As String
             Dim code As String = Nothing
-            For intTop As Integer = 0 To vendorCodes.GetLength(0) - 1 Step 1
-                If vendorCodes(intTop, 0) = bCode Then
-                    code = vendorCodes(intTop, 1)
+            For row As Integer = 0 To vendorCodes.GetLength(0) - 1
+                If vendorCodes(row, 0) = bCode Then
+                    code = vendorCodes(row, 1)
                     Exit For
                 End If
             Next
@@ -127,9 +127,9 @@ Public Class SentinelLDK
         ''' </summary>
         Friend Shared Function GetHaspMessage(ByVal status As Integer) As String
             Dim msg As String = Nothing
-            For intTop As Integer = 0 To messages.GetLength(0) - 1 Step 1
-                If messages(intTop, 0) = status.ToString() Then
-                    msg = messages(intTop, 1)
+            For row As Integer = 0 To messages.GetLength(0) - 1
+                If messages(row, 0) = status.ToString() Then
+                    msg = messages(row, 1)
                     Exit For
                 End If
             Next
